@@ -1711,7 +1711,7 @@ Partial Public Class PurchaseviewBrowseReport
                 Dim ReportNo As Integer
                 Dim TCurrencyId As Integer = Nothing
                 Dim withtaxInt As Integer = Nothing
-                Dim reportName As String = ""
+                reportName = ""
                 Dim SelectionFormula1 As String = ""
                 Dim POBrowseBL = New POBrowseBL
                 If _urlmessage.GetParam("ReportID", "") IsNot Nothing Then
