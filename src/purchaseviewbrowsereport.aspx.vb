@@ -1615,6 +1615,9 @@ Partial Public Class PurchaseviewBrowseReport
                     logger.WriteToFile("Case : GRN Browse : End")
 
                 End If
+                rptDoc.RecordSelectionFormula = CRFormula.ToString()
+                Session("HighrisePurchaseReportDocument") = rptDoc
+                ShowReport(rptDoc)
             Case "Rate Master GST"
 
                 logger.WriteToFile("Case : Rate Master GST : Start")
@@ -1633,7 +1636,7 @@ Partial Public Class PurchaseviewBrowseReport
                 If _urlmessage.GetParam("Todate", "") IsNot Nothing Then
                     todate1 = CType(_urlmessage.GetParam("Todate", "").ToString(), DateTime)
                 End If
-                Dim CRFormulas As String = CRFormula.ToString()
+                Dim CRFormulas As String = Formula
                 CRFormulas = CRFormulas.Replace("GES", ">=")
                 CRFormulas = CRFormulas.Replace("LES", "<=")
                 CRFormulas = CRFormulas.Replace("EQ", "=")
@@ -1721,10 +1724,10 @@ Partial Public Class PurchaseviewBrowseReport
                     SelectionFormula1 = _urlmessage.GetParam("SelectionFormula", "").ToString()
                 End If
                 If _urlmessage.GetParam("FileNameId", "") IsNot Nothing Then
-                    FileNameId = CType(_urlmessage.GetParam("FileNameId", "").ToString(), DateTime)
+                    FileNameId = CType(_urlmessage.GetParam("FromDate", "").ToString(), DateTime)
                 End If
                 If _urlmessage.GetParam("Po_No", "") IsNot Nothing Then
-                    Po_No = CType(_urlmessage.GetParam("Po_No", "").ToString(), DateTime)
+                    Po_No = CType(_urlmessage.GetParam("ToDate", "").ToString(), DateTime)
                 End If
 
                 If _urlmessage.GetParam("TCurrPO", "") IsNot Nothing Then
@@ -1764,7 +1767,7 @@ Partial Public Class PurchaseviewBrowseReport
                         lblMessage.Visible = False
                         rptDoc.DataDefinition.FormulaFields("fromdate").Text = "'" & Format(FileNameId, "dd/MM/yyyy") & "'"
                         rptDoc.DataDefinition.FormulaFields("todate").Text = "'" & Format(Po_No, "dd/MM/yyyy") & "'"
-                        rptDoc.RecordSelectionFormula = SelectionFormula
+                        rptDoc.RecordSelectionFormula = CrFormula
                     Case 1
 
                         If (withtaxInt = 2) Then
@@ -1778,7 +1781,7 @@ Partial Public Class PurchaseviewBrowseReport
                             End If
                             rptDoc.Load(reportpath)
                             lblMessage.Visible = False
-                            rptDoc.RecordSelectionFormula = SelectionFormula
+                            rptDoc.RecordSelectionFormula = CrFormula
                             Session("HighrisePurchaseReportDocument") = rptDoc
                             ShowReport(rptDoc)
                             Exit Sub
@@ -1812,7 +1815,7 @@ Partial Public Class PurchaseviewBrowseReport
                             rptDoc.DataDefinition.FormulaFields("projaddr").Text = "'" & ProjAddress_dt.Rows(0)("Address").ToString().Trim() & "'"
 
                         End If
-                        rptDoc.RecordSelectionFormula = SelectionFormula
+                        rptDoc.RecordSelectionFormula = CrFormula
 
                 End Select
                 rptDoc.Load(reportpath)

@@ -2,9 +2,15 @@ Imports System.Net
 Imports System.Net.Http
 Imports MySqlConnector
 
+' One site, one session and one database for all tests: they run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' The running site and its database, as the tests reach them.
 Public Module Site
     Public ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("SITE_URL"), "http://127.0.0.1:8080/")
+
+    ' The site's folder, src/ of this checkout.
+    Public ReadOnly SiteFolder As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src"))
 
     Private ReadOnly Client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer()})
 
