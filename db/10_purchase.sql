@@ -22,14 +22,18 @@ CREATE TABLE supplier (
 CREATE TABLE Material_Lib (
     Material_Id INT PRIMARY KEY,
     Material_Name VARCHAR(200) NOT NULL,
-    MCat1_Id INT NOT NULL DEFAULT 0
+    MCat1_Id INT NOT NULL DEFAULT 0,
+    MCat2_Id INT NOT NULL DEFAULT 0
 );
 
 CREATE TABLE PO_Header (
     PO_No INT PRIMARY KEY,
     PO_Date DATE NOT NULL,
     Project_Id INT NOT NULL,
-    Supp_No INT NOT NULL
+    Supp_No INT NOT NULL,
+    PO_Type INT NOT NULL DEFAULT 1,
+    Form_C TINYINT NOT NULL DEFAULT 0,
+    PO_Status INT NOT NULL DEFAULT 0 -- 0 open, 1 closed, 2 cancelled
 );
 
 CREATE TABLE PO_Detail (
@@ -38,7 +42,9 @@ CREATE TABLE PO_Detail (
     Mat_No INT NOT NULL,
     Qty DECIMAL(18, 3) NOT NULL,
     Net_Rate DECIMAL(18, 2) NOT NULL,
-    CF DECIMAL(18, 3) NOT NULL DEFAULT 1
+    CF DECIMAL(18, 3) NOT NULL DEFAULT 1,
+    PODetail_Status INT NOT NULL DEFAULT 1, -- 1 pending, 2 complete
+    Delivery_Date DATE NULL
 );
 
 -- The tax headings printed on a purchase order.

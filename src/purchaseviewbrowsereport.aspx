@@ -34,6 +34,7 @@
 </head>
 <body>
     <form id="form1" runat="server">
+        <asp:ScriptManager ID="ScriptManager1" runat="server" />
         <asp:Label ID="lblMessage" runat="server" ForeColor="Red" />
         <asp:Label ID="lblrepotName" runat="server" />
         <CR:CrystalReportViewer ID="CRReport" runat="server" />

@@ -2738,7 +2738,7 @@ Partial Public Class PurchaseviewBrowseReport
 
             End Try
             If (responsePDF.IsSuccess = True) Then
-                System.Web.UI.ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ajax", "ShowPDFViwer(" + JsonConvert.SerializeObject(responsePDF) + ")", True)
+                System.Web.UI.ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ajax", "ShowPDFViwer(" + JsonConvert.SerializeObject(responsePDF) + ");", True)
             Else
                 Throw New Exception(responsePDF.ClientMessage)
             End If
@@ -2837,7 +2837,7 @@ Partial Public Class PurchaseviewBrowseReport
             exportResp.ClientMessage = "No Record"
             exportResp.IsSuccess = False
         End If
-        System.Web.UI.ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ajax", "ExportExcel(" + JsonConvert.SerializeObject(exportResp) + ")", True)
+        System.Web.UI.ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ajax", "ExportExcel(" + JsonConvert.SerializeObject(exportResp) + ");", True)
 
     End Sub
 

@@ -9,8 +9,8 @@ Public Class DatabaseTests
         Execute("INSERT INTO Company VALUES (9001, 'Acme Builders', '1 Main Road')")
         Execute("INSERT INTO Project VALUES (9001, 'Tower A', 'Plot 7, Pune', 9001)")
         Execute("INSERT INTO supplier VALUES (9001, 'Steel Co'), (9002, 'Cement Co')")
-        Execute("INSERT INTO Material_Lib VALUES (9001, 'Cement', 1), (9002, 'Steel', 1)")
-        Execute("INSERT INTO PO_Header VALUES (9001, '2024-01-05', 9001, 9001)")
+        Execute("INSERT INTO Material_Lib (Material_Id, Material_Name, MCat1_Id) VALUES (9001, 'Cement', 1), (9002, 'Steel', 1)")
+        Execute("INSERT INTO PO_Header (PO_No, PO_Date, Project_Id, Supp_No) VALUES (9001, '2024-01-05', 9001, 9001)")
         Execute("INSERT INTO PO_Tax_Heading VALUES (9001, 'CGST', 'SGST', 'IGST', 'Cess', 'VAT', 'LBT', 'Octroi', 'Excise')")
     End Sub
 
@@ -45,8 +45,8 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub AdvanceVoucherComputesTheAmountsOfItsOrder()
-        Execute("INSERT INTO PO_Detail VALUES (9001, 9001, 9001, 10, 100, 1), (9002, 9001, 9002, 5, 40, 2)")
-        Execute("INSERT INTO Purchase_Voucher VALUES (9001, 500, '2024-01-06', 9001, 200, 1, 50, 0, 0, 1), (9002, 501, '2024-01-07', 9001, 300, 0, 0, 0, 0, 0)," &
+        Execute("INSERT INTO PO_Detail (PODetail_Id, PO_No, Mat_No, Qty, Net_Rate, CF) VALUES (9001, 9001, 9001, 10, 100, 1), (9002, 9001, 9002, 5, 40, 2)")
+        Execute("INSERT INTO Purchase_Voucher (PV_Id, PV_No, PV_Date, PO_No, Amount, Transport_Included, Transport, PV_Type, PV_Status, is_Approved) VALUES (9001, 500, '2024-01-06', 9001, 200, 1, 50, 0, 0, 1), (9002, 501, '2024-01-07', 9001, 300, 0, 0, 0, 0, 0)," &
                 " (9003, 502, '2024-01-08', 9001, 999, 0, 0, 0, 1, 0)")
         Execute("INSERT INTO GRN (GRN_Id, GRN_Date, ProjNo, Mat_No, SuppOrStoreNo, PO_No, Qty, Rate) VALUES (9001, '2024-01-09', 9001, 9001, 9001, 9001, 4, 100)")
         Dim html As String = GetReport("FileName", "AdvanceVoucher", "GUID", "1", "ReportType", "PrintVoucher", "PONO", "9001", "PVID", "9002")
