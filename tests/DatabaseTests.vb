@@ -1,10 +1,10 @@
-' The viewer jobs that read the purchase database: each test puts in its own rows (ids from 9001 on).
+' The viewer jobs that read the purchase database: each test puts in its own rows (ids 9001 to 9999).
 Public Class DatabaseTests
     Shared Sub New()
         For Each table As String In {"Company WHERE Company_Id", "Project WHERE Projno", "supplier WHERE suppno", "Material_Lib WHERE Material_Id", "PO_Header WHERE PO_No",
                                      "PO_Detail WHERE PODetail_Id", "PO_Tax_Heading WHERE PO_No", "Purchase_Voucher WHERE PV_Id", "GRN WHERE GRN_Id",
                                      "Quotation_Comparison WHERE QuotComp_Id", "Quotation_Comparison_Detail WHERE QuotCompDetail_Id"}
-            Execute("DELETE FROM " & table & " >= 9001")
+            Execute("DELETE FROM " & table & " BETWEEN 9001 AND 9999")
         Next
         Execute("INSERT INTO Company VALUES (9001, 'Acme Builders', '1 Main Road')")
         Execute("INSERT INTO Project VALUES (9001, 'Tower A', 'Plot 7, Pune', 9001)")
