@@ -22,7 +22,7 @@ MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp
 echo $! > run/fastcgi.pid
 nginx -p "$PWD/run" -c "$PWD/run/nginx.conf"
 for _ in $(seq 60); do
-    curl -s -o /dev/null "http://127.0.0.1:$PORT/purchaseviewbrowsereport.aspx" && break
+    curl -sf -o /dev/null "http://127.0.0.1:$PORT/purchaseviewbrowsereport.aspx" && break
     sleep 2
 done
 echo "Site: http://127.0.0.1:$PORT/purchaseviewbrowsereport.aspx"
