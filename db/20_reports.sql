@@ -320,11 +320,11 @@ BEGIN
     CALL SP_PUR_ExpRpt_Page(PageIndex, 'POLeadTime_');
 END //
 
--- Suppliers whose order value from FromDate on is between FromAmount and ToAmount (0: no upper bound).
+-- Suppliers whose order value from FromDate to ToDate is between FromAmount and ToAmount (0: no upper bound).
 CREATE OR REPLACE PROCEDURE SP_PUR_ExpRpt_SupplierWiseTransactionReport(IN PageIndex INT, IN ProjectId TEXT, IN FromAmount BIGINT,
-    IN ToAmount BIGINT, IN FromDate DATE, IN SupplierId INT)
+    IN ToAmount BIGINT, IN FromDate DATE, IN ToDate DATE, IN SupplierId INT)
 BEGIN
-    CALL SP_PUR_ExpRpt_POLines(ProjectId, SupplierId, 0, 0, 0, FromDate, NULL);
+    CALL SP_PUR_ExpRpt_POLines(ProjectId, SupplierId, 0, 0, 0, FromDate, ToDate);
     CREATE TEMPORARY TABLE ExpRpt_Rows (`Sr No` INT AUTO_INCREMENT PRIMARY KEY)
     SELECT l.suppname AS Supplier, COUNT(DISTINCT l.PO_No) AS Orders, SUM(l.Amount) AS `Order Value`,
            ROUND(SUM(l.Received_Qty * l.Net_Rate), 2) AS `Received Value`

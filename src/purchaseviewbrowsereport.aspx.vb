@@ -177,6 +177,10 @@ Partial Public Class PurchaseviewBrowseReport
         Dim reportpath As String
         Dim logger As New Logger()
         logger.WriteToFile("DisplayReport Sub : Start")
+        If TypeOf Session("HighrisePurchaseReportDocument") Is ReportDocument Then
+            CType(Session("HighrisePurchaseReportDocument"), ReportDocument).Close()
+            Session.Remove("HighrisePurchaseReportDocument")
+        End If
         Dim rptDoc As CrystalDecisions.CrystalReports.Engine.ReportDocument = New CrystalDecisions.CrystalReports.Engine.ReportDocument
 
         Dim reportname As String = ""
@@ -935,7 +939,7 @@ Partial Public Class PurchaseviewBrowseReport
                         pField = New CrystalDecisions.Shared.ParameterField
                         pDiscreteValue = New CrystalDecisions.Shared.ParameterDiscreteValue()
                         pField.ParameterFieldName = "ToDate"
-                        pDiscreteValue.Value = Format(todate, "dd/MM/yyyy")
+                        pDiscreteValue.Value = Format(todate, "yyyy/MM/dd")
                         pField.CurrentValues.Add(pDiscreteValue)
                         pFields.Add(pField)
                         rptDoc.DataDefinition.FormulaFields("FromDate").Text = "'" & Format(fromdate, "yyyy/MM/dd") & "'"
@@ -976,7 +980,7 @@ Partial Public Class PurchaseviewBrowseReport
                         pField = New CrystalDecisions.Shared.ParameterField
                         pDiscreteValue = New CrystalDecisions.Shared.ParameterDiscreteValue()
                         pField.ParameterFieldName = "ToDate"
-                        pDiscreteValue.Value = Format(todate, "dd/MM/yyyy")
+                        pDiscreteValue.Value = Format(todate, "yyyy/MM/dd")
                         pField.CurrentValues.Add(pDiscreteValue)
                         pFields.Add(pField)
 
@@ -1129,7 +1133,7 @@ Partial Public Class PurchaseviewBrowseReport
                 rptDoc.Load(reportpath)
                 lblMessage.Visible = False
                 Dim Projectno_Str As New StringBuilder()
-                Dim arr() As String
+                Dim arr() As String = {}
                 If _urlmessage.GetParam("Suplist", "") <> "" Then
                     arr = _urlmessage.GetParam("Suplist", "").ToString().Split(";")
                 End If
@@ -1565,7 +1569,7 @@ Partial Public Class PurchaseviewBrowseReport
                         If (Grntype) = 3 Then
                             CRFormula.Append("   and {GRN.PODetail_Id} = 0 and {GRN.GRN_Type} =1")
                         Else
-                            CRFormula.Append("and {GRN.GRN_Type} =" & Grntype & "")
+                            CRFormula.Append(" and {GRN.GRN_Type} =" & Grntype & "")
                         End If
 
                     End If
@@ -1640,7 +1644,6 @@ Partial Public Class PurchaseviewBrowseReport
                 CRFormulas = CRFormulas.Replace("GES", ">=")
                 CRFormulas = CRFormulas.Replace("LES", "<=")
                 CRFormulas = CRFormulas.Replace("EQ", "=")
-                rptDoc.RecordSelectionFormula = CRFormulas
                 reportpath = Services.ReportCall(104, "ratemaster.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("ratemaster.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
@@ -1649,6 +1652,7 @@ Partial Public Class PurchaseviewBrowseReport
                 End If
                 rptDoc.Load(reportpath)
                 lblMessage.Visible = False
+                rptDoc.RecordSelectionFormula = CRFormulas
                 rptDoc.DataDefinition.FormulaFields("fromdate").Text = "'" & Format(fromdate1, "dd/MM/yyyy") & "'"
                 rptDoc.DataDefinition.FormulaFields("todate").Text = "'" & Format(todate1, "dd/MM/yyyy") & "'"
 
@@ -1686,7 +1690,6 @@ Partial Public Class PurchaseviewBrowseReport
                 CrFormula = CrFormula.Replace("GES", ">=")
                 CrFormula = CrFormula.Replace("LES", "<=")
                 CrFormula = CrFormula.Replace("EQ", "=")
-                rptDoc.RecordSelectionFormula = CrFormula
                 reportpath = Services.ReportCall(104, "LBT_Register.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("LBT_Register.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
@@ -1696,6 +1699,7 @@ Partial Public Class PurchaseviewBrowseReport
 
                 rptDoc.Load(reportpath)
                 lblMessage.Visible = False
+                rptDoc.RecordSelectionFormula = CrFormula
                 rptDoc.DataDefinition.FormulaFields("From_Date").Text = "'" & Format(FromDate1, "dd/MM/yyyy") & "'"
                 rptDoc.DataDefinition.FormulaFields("To_Date").Text = "'" & Format(ToDate1, "dd/MM/yyyy") & "'"
                 rptDoc.DataDefinition.FormulaFields("Company").Text = "'" & Company & "'"
@@ -1723,10 +1727,10 @@ Partial Public Class PurchaseviewBrowseReport
                 If _urlmessage.GetParam("SelectionFormula", "") IsNot Nothing Then
                     SelectionFormula1 = _urlmessage.GetParam("SelectionFormula", "").ToString()
                 End If
-                If _urlmessage.GetParam("FileNameId", "") IsNot Nothing Then
+                If _urlmessage.GetParam("FromDate", "") <> "" Then
                     FileNameId = CType(_urlmessage.GetParam("FromDate", "").ToString(), DateTime)
                 End If
-                If _urlmessage.GetParam("Po_No", "") IsNot Nothing Then
+                If _urlmessage.GetParam("ToDate", "") <> "" Then
                     Po_No = CType(_urlmessage.GetParam("ToDate", "").ToString(), DateTime)
                 End If
 
@@ -1818,7 +1822,6 @@ Partial Public Class PurchaseviewBrowseReport
                         rptDoc.RecordSelectionFormula = CrFormula
 
                 End Select
-                rptDoc.Load(reportpath)
                 lblMessage.Visible = False
                 rptDoc.DataDefinition.FormulaFields("From_Date").Text = "'" & Format(FileNameId, "dd/MM/yyyy") & "'"
                 rptDoc.DataDefinition.FormulaFields("To_Date").Text = "'" & Format(Po_No, "dd/MM/yyyy") & "'"
@@ -1985,7 +1988,7 @@ Partial Public Class PurchaseviewBrowseReport
         End If
         If (svalueApprove > 0) Then
 
-            strFormula = strFormula + "and {Purchase_Voucher.is_Approved} = 1 and {Purchase_Voucher.PV_Status} <> 1"
+            strFormula = strFormula + " and {Purchase_Voucher.is_Approved} = 1 and {Purchase_Voucher.PV_Status} <> 1"
         End If
         AdvanceBrowseReportViewer.DataDefinition.FormulaFields("From").Text = "'" & fromdate1 & "'"
         AdvanceBrowseReportViewer.DataDefinition.FormulaFields("To").Text = "'" & todate1 & "'"
@@ -2509,6 +2512,7 @@ Partial Public Class PurchaseviewBrowseReport
                         ParamsDictionary.Add("@FromAmount", Convert.ToInt64(fromAmount))
                         ParamsDictionary.Add("@ToAmount", Convert.ToInt64(toAmount))
                         ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
+                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
                         ParamsDictionary.Add("@SupplierId", Convert.ToInt32(suppid))
 
                 End Select

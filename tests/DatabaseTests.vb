@@ -35,12 +35,14 @@ Public Class DatabaseTests
                                  "projaddr", "'Plot 7, Pune'", "Tname1", "'CGST'", "Tname4", "Cess", "Tname8", "Excise")
     End Sub
 
-    <Fact>
-    Public Sub RaisePoPrintShowsCompanyAndProject()
-        Dim html As String = GetReport("FileName", "RaisePO", "GUID", "1", "ReportID", "1", "Po_No", "9001", "FromDate", "2024-01-05", "ToDate", "2024-02-10",
+    <Theory>
+    <InlineData("2024-01-05", "'05/01/2024'")>
+    <InlineData("", "'01/01/0001'")>
+    Public Sub RaisePoPrintShowsCompanyAndProject(ByVal fromDate As String, ByVal fromField As String)
+        Dim html As String = GetReport("FileName", "RaisePO", "GUID", "1", "ReportID", "1", "Po_No", "9001", "FileNameId", "2", "FromDate", fromDate, "ToDate", "2024-02-10",
                                        "TCurrPO", "INR", "SelectionFormula", "{PO_Header.PO_No} EQ 9001")
         ViewerTests.AssertReport(html, "Purchase_Order.rpt", "{PO_Header.PO_No} = 9001", "compname", "'Acme Builders'", "projaddr", "'Plot 7, Pune'",
-                                 "From_Date", "'05/01/2024'", "Company", "'INR'")
+                                 "From_Date", fromField, "Company", "'INR'")
     End Sub
 
     <Fact>

@@ -147,6 +147,7 @@ REPLACE INTO Quotation_Comparison_Detail (QuotCompDetail_Id, QuotComp_Id, Materi
     <InlineData("SupplierReport", "SupplierReportId=7&Projectno=910001,910002&MatCat1Id=91&MaterialNo=0", "1|Exp Cement|Exp Supplier A|2|150.000|340.00|350.00|345.00")>
     <InlineData("SupplierReport", "SupplierReportId=8&Projectno=910001&MatCat1Id=0&MaterialNo=0", "1|910001|05-03-2024|Exp Supplier A|Exp Cement|15-03-2024|10")>
     <InlineData("SupplierReport", "SupplierReportId=9&Projectno=910001&MatCat1Id=0&MaterialNo=0&fromAmount=1000000", "1|Exp Supplier B|1|1200000.00|0.00")>
+    <InlineData("SupplierReport", "SupplierReportId=9&Projectno=910001,910002&MatCat1Id=0&MaterialNo=0&ToDate=2024-03-31", "1|Exp Supplier A|1|35000.00|21000.00")>
     <InlineData("PaymentDetails", "RadioBtnId=0&Projectno=910001", "1|Exp Supplier A|1|21000.00|15000.00|6000.00")>
     <InlineData("PaymentDetails", "RadioBtnId=1&Projectno=910001&SupplierId=910001", "1|EXB-1|20-03-2024|Exp Supplier A|21000.00|01-04-2024|CHQ-91|15000.00")>
     <InlineData("PaymentDetails", "RadioBtnId=2&Projectno=910001&FromDate=2024-03-01&ToDate=2024-03-31", "1|EXB-1|20-03-2024|Exp Supplier A|21000.00|01-04-2024|12")>

@@ -70,7 +70,7 @@ Public Class ViewerTests
                                        "AdvToSuppStatus", "1", "AdvRecToSuppStatus", "0", "AdvToTransStatus", "1")
         AssertReport(html, "AdvanceBrowse.rpt", "{Purchase_Voucher.PV_Date}  >=  date(2024,1,5) and {Purchase_Voucher.PV_Date}  <= date(2024,2,10) and {PO_Header.Project_Id} = 1" &
                      " and {supplier.suppno} = 7 and {PO_Header.PO_No} = 3 And ({Purchase_Voucher.PV_Type} = 0  OR {Purchase_Voucher.PV_Type} = 2 )" &
-                     "and {Purchase_Voucher.is_Approved} = 1 and {Purchase_Voucher.PV_Status} <> 1",
+                     " and {Purchase_Voucher.is_Approved} = 1 and {Purchase_Voucher.PV_Status} <> 1",
                      "ProjNm", "'Tower A'", "Suppnm", "'Acme'", "PONO", "'3'")
     End Sub
 
@@ -98,13 +98,13 @@ Public Class ViewerTests
     <InlineData(3, "rptsupplierQualification.rpt", "To_Date", "'10/02/2024'")>
     <InlineData(4, "Requisition_Summary.rpt", "Projnm", "'Tower A'")>
     <InlineData(5, "POCancelled.rpt", "From_Date", "'05/01/2024'")>
-    <InlineData(6, "PORateAnalysis.rpt", "FromDate", "2024/01/05")>
-    <InlineData(8, "POLeadTimeAnalysis.rpt", "ToDate", "10/02/2024")>
+    <InlineData(6, "PORateAnalysis.rpt", "FromDate", "2024/01/05", "ToDate", "2024/02/10")>
+    <InlineData(8, "POLeadTimeAnalysis.rpt", "ToDate", "2024/02/10")>
     <InlineData(9, "SupplierWiseTransaction.rpt", "@fromAmount", "100")>
-    Public Sub SupplierReports(ByVal reportId As Integer, ByVal report As String, ByVal name As String, ByVal value As String)
+    Public Sub SupplierReports(ByVal reportId As Integer, ByVal report As String, ByVal ParamArray pairs As String())
         Dim html As String = GetReport("FileName", "SupplierReport", "GUID", "1", "ReportID", reportId.ToString(), "FromDate", Dates, "ToDate", DatesTo, "WithoutZero", "1",
                                        "SupplierNo", "7", "Projnm", "Tower A", "fromAmount", "100", "toAmount", "900", "SelectionFormula", "{supplier.suppno} EQ 7")
-        AssertReport(html, report, "{supplier.suppno} = 7", name, value)
+        AssertReport(html, report, "{supplier.suppno} = 7", pairs)
     End Sub
 
     <Fact>
@@ -123,10 +123,12 @@ Public Class ViewerTests
         AssertReport(html, report, "{PO_Header.Supp_No} = 7", If(field Is Nothing, {}, {field, "'05/01/2024'", "ToDate", "'10/02/2024'"}))
     End Sub
 
-    <Fact>
-    Public Sub SupplierListJoinsTheCategories()
-        Dim html As String = GetReport("FileName", "SupplierListReport", "GUID", "1", "Suplist", "3;5")
-        AssertReport(html, "Supplier_List_Category.rpt", "{Supplier_Category.Category_Code} = 3 OR {Supplier_Category.Category_Code} = 5")
+    <Theory>
+    <InlineData("3;5", "{Supplier_Category.Category_Code} = 3 OR {Supplier_Category.Category_Code} = 5")>
+    <InlineData("", "")>
+    Public Sub SupplierListJoinsTheCategories(ByVal categories As String, ByVal formula As String)
+        Dim html As String = GetReport("FileName", "SupplierListReport", "GUID", "1", "Suplist", categories)
+        AssertReport(html, "Supplier_List_Category.rpt", formula)
     End Sub
 
     <Theory>
@@ -171,7 +173,7 @@ Public Class ViewerTests
     <InlineData("False", "GRNRegisteritemwise.Rpt")>
     Public Sub GrnRegisters(ByVal suppWise As String, ByVal report As String)
         AssertReport(GrnReport("0", suppWise), report, "{GRN.GRN_Date} in date(2024,1 ,5) to date(2024,2 ,10)  and {GRN.SuppOrStoreNo} = 7 and {GRN.GRN_Type}=1" &
-                     "and {GRN.GRN_Type} =1 and {GRN.GRN_Status} <>2 and {GRN.Bill_Id} =0 and {GRN.rejected_Qty} <>0 and {GRN.ProjNo} = 1",
+                     " and {GRN.GRN_Type} =1 and {GRN.GRN_Status} <>2 and {GRN.Bill_Id} =0 and {GRN.rejected_Qty} <>0 and {GRN.ProjNo} = 1",
                      "FromDate", "'05/01/2024'", "ToDate", "'10/02/2024'")
     End Sub
 

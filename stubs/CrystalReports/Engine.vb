@@ -15,6 +15,15 @@ Namespace CrystalDecisions.CrystalReports.Engine
                 Throw New IO.FileNotFoundException("Load report failed: " & IO.Path.GetFileName(filename), filename)
             End If
             _FileName = filename
+            ' The design's own selection formula and formula fields replace what was set before; a blank design has none.
+            RecordSelectionFormula = ""
+            DataDefinition.FormulaFields.Clear()
+        End Sub
+
+        ' Lets go of the loaded report.
+        Public Sub Close()
+            _FileName = ""
+            _DataSource = Nothing
         End Sub
 
         Public Sub SetDataSource(ByVal table As DataTable)
