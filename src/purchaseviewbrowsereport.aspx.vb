@@ -1132,21 +1132,21 @@ Partial Public Class PurchaseviewBrowseReport
 
                 rptDoc.Load(reportpath)
                 lblMessage.Visible = False
-                Dim Projectno_Str As New StringBuilder()
+                Dim CRFormula As New StringBuilder()
                 Dim arr() As String = {}
                 If _urlmessage.GetParam("Suplist", "") <> "" Then
                     arr = _urlmessage.GetParam("Suplist", "").ToString().Split(";")
                 End If
                 Dim i As Integer = 0
                 For i = 0 To arr.Count - 1
-                    If Projectno_Str.ToString() = "" Then
-                        Projectno_Str.Append("{Supplier_Category.Category_Code} = " & arr(i) & "")
+                    If CRFormula.ToString() = "" Then
+                        CRFormula.Append("{Supplier_Category.Category_Code} = " & arr(i) & "")
                     Else
-                        Projectno_Str.Append(" OR {Supplier_Category.Category_Code} = " & arr(i) & "")
+                        CRFormula.Append(" OR {Supplier_Category.Category_Code} = " & arr(i) & "")
                     End If
                 Next
-                rptDoc.RecordSelectionFormula = Projectno_Str.ToString()
-                logger.WriteToFile("Case : SupplierListReport : Formula --->" & Projectno_Str.ToString())
+                rptDoc.RecordSelectionFormula = CRFormula.ToString()
+                logger.WriteToFile("Case : SupplierListReport : Formula --->" & CRFormula.ToString())
                 logger.WriteToFile("Case : SupplierListReport : ShowReport Start")
                 Session("HighrisePurchaseReportDocument") = rptDoc
                 ShowReport(rptDoc)
@@ -1712,8 +1712,8 @@ Partial Public Class PurchaseviewBrowseReport
                 logger.WriteToFile("Case : LBT_Register : End")
             Case "RaisePO"
                 logger.WriteToFile("Case : RaisePO : Start")
-                Dim FileNameId As Date = Nothing
-                Dim Po_No As Date = Nothing
+                Dim fromdate As Date = Nothing
+                Dim todate As Date = Nothing
                 Dim Company As String = ""
                 Dim ReportNo As Integer
                 Dim TCurrencyId As Integer = Nothing
@@ -1728,10 +1728,10 @@ Partial Public Class PurchaseviewBrowseReport
                     SelectionFormula1 = _urlmessage.GetParam("SelectionFormula", "").ToString()
                 End If
                 If _urlmessage.GetParam("FromDate", "") <> "" Then
-                    FileNameId = CType(_urlmessage.GetParam("FromDate", "").ToString(), DateTime)
+                    fromdate = CType(_urlmessage.GetParam("FromDate", "").ToString(), DateTime)
                 End If
                 If _urlmessage.GetParam("ToDate", "") <> "" Then
-                    Po_No = CType(_urlmessage.GetParam("ToDate", "").ToString(), DateTime)
+                    todate = CType(_urlmessage.GetParam("ToDate", "").ToString(), DateTime)
                 End If
 
                 If _urlmessage.GetParam("TCurrPO", "") IsNot Nothing Then
@@ -1762,15 +1762,15 @@ Partial Public Class PurchaseviewBrowseReport
 
                         End If
                         If (Request.QueryString("FromDate") <> "") Then
-                            FileNameId = Request.QueryString("FromDate")
+                            fromdate = Request.QueryString("FromDate")
                         End If
                         If (Request.QueryString("ToDate") <> "") Then
-                            Po_No = Request.QueryString("ToDate")
+                            todate = Request.QueryString("ToDate")
                         End If
                         rptDoc.Load(reportpath)
                         lblMessage.Visible = False
-                        rptDoc.DataDefinition.FormulaFields("fromdate").Text = "'" & Format(FileNameId, "dd/MM/yyyy") & "'"
-                        rptDoc.DataDefinition.FormulaFields("todate").Text = "'" & Format(Po_No, "dd/MM/yyyy") & "'"
+                        rptDoc.DataDefinition.FormulaFields("fromdate").Text = "'" & Format(fromdate, "dd/MM/yyyy") & "'"
+                        rptDoc.DataDefinition.FormulaFields("todate").Text = "'" & Format(todate, "dd/MM/yyyy") & "'"
                         rptDoc.RecordSelectionFormula = CrFormula
                     Case 1
 
@@ -1823,8 +1823,8 @@ Partial Public Class PurchaseviewBrowseReport
 
                 End Select
                 lblMessage.Visible = False
-                rptDoc.DataDefinition.FormulaFields("From_Date").Text = "'" & Format(FileNameId, "dd/MM/yyyy") & "'"
-                rptDoc.DataDefinition.FormulaFields("To_Date").Text = "'" & Format(Po_No, "dd/MM/yyyy") & "'"
+                rptDoc.DataDefinition.FormulaFields("From_Date").Text = "'" & Format(fromdate, "dd/MM/yyyy") & "'"
+                rptDoc.DataDefinition.FormulaFields("To_Date").Text = "'" & Format(todate, "dd/MM/yyyy") & "'"
                 rptDoc.DataDefinition.FormulaFields("Company").Text = "'" & Company & "'"
 
                 logger.WriteToFile("Case : RaisePO : Formula --->" & SelectionFormula)
@@ -2114,7 +2114,7 @@ Partial Public Class PurchaseviewBrowseReport
     Private Sub DisplayExcelNPdf(ByVal reportResult As Integer, ByVal pageIndex As Integer, ByVal xmlrootdirectoryname As String)
         Dim urlmessage As New URLMessage()
         Dim SqlCommandtext As String = ""
-        Dim repmodule As String = ""
+        Dim GUID As String = ""
         Dim reptitle As String = ""
         Dim reportType As String = ""
 
@@ -2143,7 +2143,7 @@ Partial Public Class PurchaseviewBrowseReport
         Dim reportFileName As String = ""
 
         reportFileName = urlmessage.GetParam("FileName", "").ToString()
-        repmodule = urlmessage.GetParam("GUID", "").ToString()
+        GUID = urlmessage.GetParam("GUID", "").ToString()
         ParamsDictionary.Add("@PageIndex", 1)
         Dim rptPath As String
         Select Case reportFileName
@@ -2426,7 +2426,7 @@ Partial Public Class PurchaseviewBrowseReport
                     Case 1
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_ShortSuppPOWise")
                         repurl = "XML_PUR_ExpRpt_ShortSuppPOWise.xml"
-                        ParamsDictionary.Add("@GUID", repmodule)
+                        ParamsDictionary.Add("@GUID", GUID)
                         ParamsDictionary.Add("@UserName", suppCode)
                         ParamsDictionary.Add("@HostName", suppName)
                         ParamsDictionary.Add("@Supplier_No", suppid)
@@ -2439,7 +2439,7 @@ Partial Public Class PurchaseviewBrowseReport
                     Case 2
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_ShortSuppReqWise")
                         repurl = "XML_PUR_ExpRpt_ShortSuppReqWise.xml"
-                        ParamsDictionary.Add("@GUID", repmodule)
+                        ParamsDictionary.Add("@GUID", GUID)
                         ParamsDictionary.Add("@UserName", suppCode)
                         ParamsDictionary.Add("@HostName", suppName)
                         ParamsDictionary.Add("@Supplier_No", suppid)
@@ -2456,7 +2456,7 @@ Partial Public Class PurchaseviewBrowseReport
                     Case 4
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_SuppSumm")
                         repurl = "XML_PUR_ExpRpt_SuppSumm.xml"
-                        ParamsDictionary.Add("@GUID", repmodule)
+                        ParamsDictionary.Add("@GUID", GUID)
                         ParamsDictionary.Add("@UserName", suppCode)
                         ParamsDictionary.Add("@HostName", suppName)
                         ParamsDictionary.Add("@Supplier_No", suppid)
@@ -2469,7 +2469,7 @@ Partial Public Class PurchaseviewBrowseReport
                     Case 5
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_SuppRating")
                         repurl = "XML_PUR_ExpRpt_SuppRating.xml"
-                        ParamsDictionary.Add("@GUID", repmodule)
+                        ParamsDictionary.Add("@GUID", GUID)
                         ParamsDictionary.Add("@UserName", suppCode)
                         ParamsDictionary.Add("@HostName", suppName)
                         ParamsDictionary.Add("@Supplier_No", suppid)
@@ -2573,7 +2573,7 @@ Partial Public Class PurchaseviewBrowseReport
                 ParamsDictionary.Add("@RateMasterId", RateMasterId)
                 ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
                 ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
-                ParamsDictionary.Add("@Guid", repmodule)
+                ParamsDictionary.Add("@Guid", GUID)
 
             Case "SupplierPoReports"
                 Dim UserName As String = ""
@@ -2716,13 +2716,13 @@ Partial Public Class PurchaseviewBrowseReport
 
         If reportResult = 2 Then
             'Excell
-            CreateExcel(ParamsDictionary, repmodule)
+            CreateExcel(ParamsDictionary, GUID)
         ElseIf reportResult = 3 Then
             'PDF
             Dim responsePDF As New ExportExcelResponse()
             Try
 
-                rptPath = Services.ReportCall(104, repurl, repmodule)
+                rptPath = Services.ReportCall(104, repurl, GUID)
                 If (Not System.IO.File.Exists(rptPath)) Then
                     Throw New System.IO.IOException(repurl + " Not Found")
 
