@@ -133,7 +133,7 @@ Partial Public Class PurchaseviewBrowseReport
                 lblMessage.Visible = True
 
             Else
-                lblMessage.Text = CType(ex.Message, String)
+                lblMessage.Text = ex.Message
                 lblMessage.Visible = True
             End If
         End Try
@@ -591,7 +591,7 @@ Partial Public Class PurchaseviewBrowseReport
             Case "AdvanceVoucher"
                 logger.WriteToFile("Case : AdvanceVoucher : Start")
                 If (_urlmessage.GetParam("ReportType", "") IsNot Nothing) Then
-                    Dim reportType1 As String = CType(_urlmessage.GetParam("ReportType", ""), String)
+                    Dim reportType1 As String = _urlmessage.GetParam("ReportType", "")
                     If (reportType1 = "PrintBrowse") Then
                         rptDoc = PrepareAdvanceBrowseReport()
                     End If
@@ -1038,7 +1038,7 @@ Partial Public Class PurchaseviewBrowseReport
                         pField = New CrystalDecisions.Shared.ParameterField
                         pDiscreteValue = New CrystalDecisions.Shared.ParameterDiscreteValue()
                         pField.ParameterFieldName = "@ProjectId"
-                        pDiscreteValue.Value = Convert.ToString(ProjNo)
+                        pDiscreteValue.Value = ProjNo
                         pField.CurrentValues.Add(pDiscreteValue)
                         pFields.Add(pField)
 
@@ -2188,7 +2188,7 @@ Partial Public Class PurchaseviewBrowseReport
                     PrintTyp = CInt(urlmessage.GetParam("PrintType", ""))
                 End If
                 If (urlmessage.GetParam("RoleId", "") IsNot Nothing) Then
-                    RoleId = CType(urlmessage.GetParam("RoleId", ""), String)
+                    RoleId = urlmessage.GetParam("RoleId", "")
                 End If
                 If (urlmessage.GetParam("TreeId", "") IsNot Nothing) Then
                     TreeId = urlmessage.GetParam("TreeId", "")
@@ -2211,11 +2211,11 @@ Partial Public Class PurchaseviewBrowseReport
                 ParamsDictionary.Add("@ProjNoList", strProjectno)
                 ParamsDictionary.Add("@MatCatId", MatCatno)
                 ParamsDictionary.Add("@MatId", Materialno)
-                ParamsDictionary.Add("@Status", Convert.ToString(Status))
+                ParamsDictionary.Add("@Status", Status)
                 ParamsDictionary.Add("@ExtraRequisition", ExtraReq)
                 ParamsDictionary.Add("@IsRequisitionORRequirement", Requisition)
-                ParamsDictionary.Add("@FromReqnDate", Convert.ToDateTime(FromDate))
-                ParamsDictionary.Add("@ToReqnDate", Convert.ToDateTime(Todate))
+                ParamsDictionary.Add("@FromReqnDate", FromDate)
+                ParamsDictionary.Add("@ToReqnDate", Todate)
                 ParamsDictionary.Add("@TreeId", TreeId)
                 ParamsDictionary.Add("@RoleId", RoleId)
                 ParamsDictionary.Add("@UserId", "")
@@ -2235,7 +2235,7 @@ Partial Public Class PurchaseviewBrowseReport
                     Todate = CType(urlmessage.GetParam("Todate", "").ToString(), DateTime)
                 End If
                 If (urlmessage.GetParam("Status", "") IsNot Nothing) Then
-                    Status = CType(urlmessage.GetParam("Status", ""), String)
+                    Status = urlmessage.GetParam("Status", "")
                 End If
                 If (urlmessage.GetParam("MatCatNo", "") IsNot Nothing) Then
                     MatCatno = urlmessage.GetParam("MatCatNo", 0)
@@ -2263,8 +2263,8 @@ Partial Public Class PurchaseviewBrowseReport
                 ParamsDictionary.Add("@SuppId", suppid)
                 ParamsDictionary.Add("@Status", Status)
                 ParamsDictionary.Add("@ExtraRequisition", ExtraReq)
-                ParamsDictionary.Add("@FromReqnDate", Convert.ToDateTime(FromDate))
-                ParamsDictionary.Add("@ToReqnDate", Convert.ToDateTime(Todate))
+                ParamsDictionary.Add("@FromReqnDate", FromDate)
+                ParamsDictionary.Add("@ToReqnDate", Todate)
                 ParamsDictionary.Add("@IsRequisitionORRequirement", Requisition)
                 repurl = "XML_PUR_ExpRpt_ReqDetailBrowse.xml"
 
@@ -2301,8 +2301,8 @@ Partial Public Class PurchaseviewBrowseReport
                 repurl = "XML_PUR_ExpRpt_MatBillBrowse.xml"
 
                 ParamsDictionary.Add("@ProjNos", strProjectno)
-                ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                ParamsDictionary.Add("@FromDate", FromDate)
+                ParamsDictionary.Add("@ToDate", Todate)
                 ParamsDictionary.Add("@Supp_Id", suppid)
                 ParamsDictionary.Add("@Mat_No", Materialno)
                 ParamsDictionary.Add("@BillId", BillId)
@@ -2374,8 +2374,8 @@ Partial Public Class PurchaseviewBrowseReport
                     ParamsDictionary.Add("@OptType", optType)
                 End If
 
-                ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                ParamsDictionary.Add("@FromDate", FromDate)
+                ParamsDictionary.Add("@ToDate", Todate)
             Case "SupplierReport"
                 Dim suppCode As String = ""
                 Dim suppName As String = ""
@@ -2402,7 +2402,7 @@ Partial Public Class PurchaseviewBrowseReport
 
                 Dim IsNonZeroQty As Integer
                 If (urlmessage.GetParam("IsNonZeroQty", "") IsNot Nothing) Then
-                    IsNonZeroQty = CType(urlmessage.GetParam("IsNonZeroQty", 0), Integer)
+                    IsNonZeroQty = urlmessage.GetParam("IsNonZeroQty", 0)
                 End If
                 If (urlmessage.GetParam("FromDate", "") <> "") Then
                     FromDate = CType(urlmessage.GetParam("FromDate", ""), DateTime)
@@ -2412,7 +2412,7 @@ Partial Public Class PurchaseviewBrowseReport
                 End If
                 Dim PRNO As Integer
                 If (urlmessage.GetParam("SupplierReportId", "") IsNot Nothing) Then
-                    PRNO = CType(urlmessage.GetParam("SupplierReportId", 0), Integer)
+                    PRNO = urlmessage.GetParam("SupplierReportId", 0)
                 End If
                 Dim fromAmount As Integer
                 If (urlmessage.GetParam("fromAmount", "") IsNot Nothing) Then
@@ -2434,8 +2434,8 @@ Partial Public Class PurchaseviewBrowseReport
                         ParamsDictionary.Add("@MCat2_id", CatId2)
                         ParamsDictionary.Add("@Material_No", Materialno)
                         ParamsDictionary.Add("@ProjectNo", strProjectno)
-                        ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FromDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                     Case 2
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_ShortSuppReqWise")
                         repurl = "XML_PUR_ExpRpt_ShortSuppReqWise.xml"
@@ -2447,8 +2447,8 @@ Partial Public Class PurchaseviewBrowseReport
                         ParamsDictionary.Add("@MCat2_id", CatId2)
                         ParamsDictionary.Add("@Material_No", Materialno)
                         ParamsDictionary.Add("@ProjectNo", strProjectno)
-                        ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FromDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                         ParamsDictionary.Add("@Nqty", IsNonZeroQty)
 
                     Case 3
@@ -2464,8 +2464,8 @@ Partial Public Class PurchaseviewBrowseReport
                         ParamsDictionary.Add("@MCat2_id", CatId2)
                         ParamsDictionary.Add("@Material_No", Materialno)
                         ParamsDictionary.Add("@ProjectNo", strProjectno)
-                        ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FromDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                     Case 5
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_SuppRating")
                         repurl = "XML_PUR_ExpRpt_SuppRating.xml"
@@ -2477,8 +2477,8 @@ Partial Public Class PurchaseviewBrowseReport
                         ParamsDictionary.Add("@MCat2_id", CatId2)
                         ParamsDictionary.Add("@Material_No", Materialno)
                         ParamsDictionary.Add("@ProjectNo", strProjectno)
-                        ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FromDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                     Case 6
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_POACancelled")
                         repurl = "XML_PUR_ExpRpt_POACancelled.xml"
@@ -2486,8 +2486,8 @@ Partial Public Class PurchaseviewBrowseReport
                         ParamsDictionary.Add("@Material_No", Materialno)
                         ParamsDictionary.Add("@SuppNo", suppid)
                         ParamsDictionary.Add("@Status", 2)
-                        ParamsDictionary.Add("@FormDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FormDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                     Case 7
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_POARateAnalysis")
                         repurl = "XML_PUR_ExpRpt_POARateAnalysis.xml"
@@ -2495,24 +2495,24 @@ Partial Public Class PurchaseviewBrowseReport
                         ParamsDictionary.Add("@MCat1_Id", MatCatno)
                         ParamsDictionary.Add("@Material_No", Materialno)
                         ParamsDictionary.Add("@SuppNo", suppid)
-                        ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FromDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                     Case 8
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_POALTAnalysis")
                         repurl = "XML_PUR_ExpRpt_POALTAnalysis.xml"
                         ParamsDictionary.Add("@ProjNos", strProjectno)
                         ParamsDictionary.Add("@Material_No", Materialno)
                         ParamsDictionary.Add("@SuppNo", suppid)
-                        ParamsDictionary.Add("@FormDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FormDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                     Case 9
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_SupplierWiseTransactionReport")
                         repurl = "XML_PUR_ExpRpt_SupplierWiseTransactionReport.xml"
                         ParamsDictionary.Add("@ProjectId", strProjectno)
                         ParamsDictionary.Add("@FromAmount", Convert.ToInt64(fromAmount))
                         ParamsDictionary.Add("@ToAmount", Convert.ToInt64(toAmount))
-                        ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FromDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                         ParamsDictionary.Add("@SupplierId", Convert.ToInt32(suppid))
 
                 End Select
@@ -2534,7 +2534,7 @@ Partial Public Class PurchaseviewBrowseReport
 
                 Dim RadioBtnID As Integer
                 If (urlmessage.GetParam("RadioBtnId", "") IsNot Nothing) Then
-                    RadioBtnID = CType(urlmessage.GetParam("RadioBtnId", 0), Integer)
+                    RadioBtnID = urlmessage.GetParam("RadioBtnId", 0)
                 End If
 
                 Select Case RadioBtnID
@@ -2553,13 +2553,13 @@ Partial Public Class PurchaseviewBrowseReport
 
                 ParamsDictionary.Add("@ProjNos", strProjectno)
                 ParamsDictionary.Add("@SuppNo", suppid)
-                ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                ParamsDictionary.Add("@FromDate", FromDate)
+                ParamsDictionary.Add("@ToDate", Todate)
 
             Case "Ratemaster"
                 Dim RateMasterId As Integer
                 If (urlmessage.GetParam("RateMasterId", "") IsNot Nothing) Then
-                    RateMasterId = CType(urlmessage.GetParam("RateMasterId", 0), Integer)
+                    RateMasterId = urlmessage.GetParam("RateMasterId", 0)
                 End If
                 If (urlmessage.GetParam("FromDate", "") <> "") Then
                     FromDate = CType(urlmessage.GetParam("FromDate", ""), DateTime)
@@ -2571,8 +2571,8 @@ Partial Public Class PurchaseviewBrowseReport
                 ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_RateMaster")
                 repurl = "XML_PUR_ExpRpt_RateMaster.xml"
                 ParamsDictionary.Add("@RateMasterId", RateMasterId)
-                ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                ParamsDictionary.Add("@FromDate", FromDate)
+                ParamsDictionary.Add("@ToDate", Todate)
                 ParamsDictionary.Add("@Guid", GUID)
 
             Case "SupplierPoReports"
@@ -2611,8 +2611,8 @@ Partial Public Class PurchaseviewBrowseReport
                         ParamsDictionary.Add("@Supp_Id", suppid)
                         ParamsDictionary.Add("@MatCatId", MatCatno)
                         ParamsDictionary.Add("@MatId", Materialno)
-                        ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FromDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                     Case 2
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_SuppDelay")
                         repurl = "XML_PUR_ExpRpt_SuppDelay.xml"
@@ -2620,8 +2620,8 @@ Partial Public Class PurchaseviewBrowseReport
                         ParamsDictionary.Add("@Supp_Id", suppid)
                         ParamsDictionary.Add("@MatCatId", MatCatno)
                         ParamsDictionary.Add("@MatId", Materialno)
-                        ParamsDictionary.Add("@FromDate", Convert.ToDateTime(FromDate))
-                        ParamsDictionary.Add("@ToDate", Convert.ToDateTime(Todate))
+                        ParamsDictionary.Add("@FromDate", FromDate)
+                        ParamsDictionary.Add("@ToDate", Todate)
                     Case 3
                         ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_MatReceipt")
                         repurl = "XML_PUR_ExpRpt_MatReceipt.xml"
@@ -2656,8 +2656,8 @@ Partial Public Class PurchaseviewBrowseReport
                 ParamsDictionary.Add("SPName", Catalog.HighriseReports & "..SP_PUR_ExpRpt_SelectSupplier")
                 repurl = "XML_PUR_ExpRpt_SelectSupplier.xml"
                 ParamsDictionary.Add("@Material_Id", Materialno)
-                ParamsDictionary.Add("@Requisition_Date_From", Convert.ToDateTime(FromDate))
-                ParamsDictionary.Add("@Requisition_Date_To", Convert.ToDateTime(Todate))
+                ParamsDictionary.Add("@Requisition_Date_From", FromDate)
+                ParamsDictionary.Add("@Requisition_Date_To", Todate)
                 ParamsDictionary.Add("@Project_Id", strProjectno)
                 ParamsDictionary.Add("@TreeId", TreeId)
                 ParamsDictionary.Add("@QuotCompId", QuotCompId)
@@ -2704,8 +2704,8 @@ Partial Public Class PurchaseviewBrowseReport
                 ParamsDictionary.Add("@Project_Id", strProjectno)
                 ParamsDictionary.Add("@Supplier_Id", suppid)
                 ParamsDictionary.Add("@PO_No", pono)
-                ParamsDictionary.Add("@Po_DateFrom", Convert.ToDateTime(FromDate))
-                ParamsDictionary.Add("@Po_DateTo", Convert.ToDateTime(Todate))
+                ParamsDictionary.Add("@Po_DateFrom", FromDate)
+                ParamsDictionary.Add("@Po_DateTo", Todate)
                 ParamsDictionary.Add("@POType_Id", PoType)
                 ParamsDictionary.Add("@MCat_Id1", MatCatno)
                 ParamsDictionary.Add("@Mat_No", Materialno)
