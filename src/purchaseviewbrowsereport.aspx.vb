@@ -96,7 +96,6 @@ Partial Public Class PurchaseviewBrowseReport
                     DBConnectionBL.SetConnectionString = ConfigurationManager.ConnectionStrings("HighriseReportConnectionString").ToString()
 
                     CRReport.Visible = False
-                    Dim objExportExcelResponse As New ExportExcelResponse
                     'Export directly selected PDF or Excel
                     DisplayExcelNPdf(reportResult, 1, moduleName)
                 Else
@@ -126,7 +125,7 @@ Partial Public Class PurchaseviewBrowseReport
                 lblMessage.Text = "Please wait..."
                 lblMessage.Visible = True
                 Dim objApps As New AppPool()
-                Dim strReport As String = objApps.Recycle()
+                objApps.Recycle()
 
             ElseIf ex.Message.ToString().Trim().Contains("Invalid index. (Exception from HRESULT:") Then
                 lblMessage.Text = "Incorrect/Unsupported Report Format Found."
@@ -283,7 +282,6 @@ Partial Public Class PurchaseviewBrowseReport
                 logger.WriteToFile("Case : RequisitionBrowseDetail : End")
             Case "EnquiryBrowse"
                 logger.WriteToFile("Case : EnquiryBrowse : Start")
-                Dim ReqNo As String = ""
                 Dim EnqId As Integer
                 If _urlmessage.GetParam("SelectionFormula", "") IsNot Nothing Then
                     SelectionFormula = _urlmessage.GetParam("SelectionFormula", "").ToString()
@@ -313,8 +311,7 @@ Partial Public Class PurchaseviewBrowseReport
                 logger.WriteToFile("Case : EnquiryBrowse : End")
             Case "QuoatationComparison"
                 logger.WriteToFile("Case : QuoatationComparison : Start")
-                Dim QuotCompId As Integer = New Integer()
-                Dim SupplierNo As String = ""
+                Dim QuotCompId As Integer
                 If _urlmessage.GetParam("QuotCompID", "") IsNot Nothing Then
                     QuotCompId = CInt(_urlmessage.GetParam("QuotCompID", ""))
 
@@ -323,7 +320,7 @@ Partial Public Class PurchaseviewBrowseReport
 
 
                 Dim QuotationComparisonBL As New QuotationComparisonBL()
-                Dim QuotationComparison_ds As New DataSet()
+                Dim QuotationComparison_ds As DataSet
 
                 QuotationComparison_ds = QuotationComparisonBL.GetQuotCompForPrint(QuotCompId, _urlmessage.GetParam("GUID", "").ToString())
 
@@ -345,7 +342,6 @@ Partial Public Class PurchaseviewBrowseReport
             Case "QuoatationComparisonBrowse"
 
                 logger.WriteToFile("Case : QuoatationComparisonBrowse : Start")
-                Dim SupplierNo As String = ""
 
                 If _urlmessage.GetParam("SelectionFormula", "") IsNot Nothing Then
                     SelectionFormula = _urlmessage.GetParam("SelectionFormula", "").ToString()
@@ -415,9 +411,9 @@ Partial Public Class PurchaseviewBrowseReport
                 Dim ReportNo As Integer
                 Dim withtaxInt As Integer
                 Dim withtax As String
-                Dim FileNameId As Integer = New Integer
+                Dim FileNameId As Integer
                 Dim FileName As String = ""
-                Dim TCurrencyId As Integer = New Integer
+                Dim TCurrencyId As Integer
                 Dim TCurrencyStr As String = ""
                 Dim Po_No As String
                 Dim fromdate As Date
@@ -549,7 +545,6 @@ Partial Public Class PurchaseviewBrowseReport
                         logger.WriteToFile("Po_No :" & _urlmessage.GetParam("Po_No", ""))
                         If _urlmessage.GetParam("Po_No", "") IsNot Nothing Then
                             logger.WriteToFile("Po_No in if:" & _urlmessage.GetParam("Po_No", ""))
-                            ProjAddress_dt = New DataTable()
                             Po_No = _urlmessage.GetParam("Po_No", "").ToString()
                             logger.WriteToFile("GetCompanyDetailsPOWise start")
                             ProjAddress_dt = POBrowseBL.GetCompanyDetailsPOWise(Convert.ToInt32(Po_No))
@@ -560,7 +555,6 @@ Partial Public Class PurchaseviewBrowseReport
                             rptDoc.DataDefinition.FormulaFields("projaddr").Text = "'" & ProjAddress_dt.Rows(0)("Address").ToString().Trim() & "'"
                         End If
                         If (withtaxInt = 1) Then
-                            Tax_ds = New DataTable()
 
                             Tax_ds = POBrowseBL.GetTaxHeaderDetails(_urlmessage.GetParam("Po_No", "").ToString().Trim(), _urlmessage.GetParam("GUID", "").ToString())
                             rptDoc.DataDefinition.FormulaFields("Tname1").Text = "'" & Tax_ds.Rows(0)("tax_name1").ToString().Trim() & "'"
@@ -607,7 +601,7 @@ Partial Public Class PurchaseviewBrowseReport
                 logger.WriteToFile("Case : AdvanceVoucher : End")
             Case "PurchaseBillBrowse"
                 logger.WriteToFile("Case : PurchaseBillBrowse : Start")
-                Dim ReportNo As Integer = New Integer
+                Dim ReportNo As Integer
                 Dim SelectionFormula1 As String = ""
                 If _urlmessage.GetParam("ReportID", "") IsNot Nothing Then
                     ReportNo = CInt(_urlmessage.GetParam("ReportID", ""))
@@ -730,9 +724,9 @@ Partial Public Class PurchaseviewBrowseReport
                 Dim ProjNo As String = ""
                 Dim fromAmount As String = ""
                 Dim toAmount As String = ""
-                Dim ReportNo As Integer = New Integer
-                Dim WithoutZero As Integer = New Integer
-                Dim SupplierNo As Integer = New Integer
+                Dim ReportNo As Integer
+                Dim WithoutZero As Integer
+                Dim SupplierNo As Integer
                 Dim fromdate As Date
                 Dim todate As Date
                 If _urlmessage.GetParam("ReportID", "") IsNot Nothing Then
@@ -1053,7 +1047,6 @@ Partial Public Class PurchaseviewBrowseReport
             Case "SupplierPoReports"
 
                 logger.WriteToFile("Case : SupplierPoReports : Start")
-                Dim ProjNo As String = ""
                 Dim FromDate As Date
                 Dim ToDate As Date
                 Dim ReportNo As Integer = Convert.ToInt32(_urlmessage.GetParam("ReportId", ""))
@@ -1121,7 +1114,6 @@ Partial Public Class PurchaseviewBrowseReport
 
             Case "SupplierListReport"
                 logger.WriteToFile("Case : SupplierListReport : Start")
-                Dim CategoryList As String = ""
                 reportpath = Services.ReportCall(104, "Supplier_List_Category.rpt", _urlmessage.GetParam("GUID", "").ToString())
 
                 lblrepotName.Text = ("Supplier_List_Category.rpt")
@@ -1154,7 +1146,6 @@ Partial Public Class PurchaseviewBrowseReport
                 logger.WriteToFile("Case : SupplierListReport : End")
             Case "PaymentDetails"
                 logger.WriteToFile("Case : PaymentDetails : Start")
-                Dim ProjNo As String = ""
                 Dim FromDate As Date
                 Dim ToDate As Date
                 Dim ReportNo As Integer = Convert.ToInt32(_urlmessage.GetParam("ReportId", ""))
@@ -1627,7 +1618,6 @@ Partial Public Class PurchaseviewBrowseReport
                 logger.WriteToFile("Case : Rate Master GST : Start")
                 Dim Formula As String = ""
 
-                Dim CRFormula As StringBuilder = New StringBuilder()
 
                 If _urlmessage.GetParam("Formula", "") IsNot Nothing Then
                     Formula = _urlmessage.GetParam("Formula", "").ToString()
@@ -1809,9 +1799,8 @@ Partial Public Class PurchaseviewBrowseReport
                         rptDoc.Load(reportpath)
                         lblMessage.Visible = False
                         If (Request.QueryString("Po_No") IsNot Nothing) Then
-                            Dim ProjAddress_dt As DataTable = New DataTable()
+                            Dim ProjAddress_dt As DataTable
 
-                            Dim PoNo As String = Request.QueryString("Po_No").ToString()
                             ProjAddress_dt = POBrowseBL.GetCompanyDetailsPOWise(CInt(Request.QueryString("Po_No").ToString().Trim()))
                             rptDoc.DataDefinition.FormulaFields("compname").Text = "'" & ProjAddress_dt.Rows(0)("CName").ToString().Trim() & "'"
                             rptDoc.DataDefinition.FormulaFields("compaddr").Text = "'" & ProjAddress_dt.Rows(0)("CAddress").ToString().Trim() & "'"
@@ -1835,7 +1824,6 @@ Partial Public Class PurchaseviewBrowseReport
                 logger.WriteToFile("Case : RaisePO : End")
             Case "OC_Bill"
                 logger.WriteToFile("Case : OC_Bill : Start")
-                Dim Company As String = ""
                 If _urlmessage.GetParam("SelectionFormula", "") IsNot Nothing Then
                     SelectionFormula = _urlmessage.GetParam("SelectionFormula", "").ToString()
                 End If
@@ -1875,7 +1863,6 @@ Partial Public Class PurchaseviewBrowseReport
         POID = 0
         Dim strProjName As String = String.Empty
         Dim strSuppName As String = String.Empty
-        Dim arrBilltType As ArrayList = Nothing
         svalueNormal = 0
         svalueApprove = 0
         svaluePending = 0
@@ -2034,14 +2021,14 @@ Partial Public Class PurchaseviewBrowseReport
     Private Function GetVoucherAmmountsDetail(ByVal PVID As Integer) As ArrayList
         Dim Advance As Double
         Dim res As ArrayList = New ArrayList()
-        Dim ds As DataSet = New DataSet()
+        Dim ds As DataSet
         Dim GRNAmount As Double
-        Dim Podt As DataTable = New DataTable()
-        Dim PBAmountt As DataTable = New DataTable()
-        Dim Advancet As DataTable = New DataTable()
-        Dim GRNAmountt As DataTable = New DataTable()
+        Dim Podt As DataTable
+        Dim PBAmountt As DataTable
+        Dim Advancet As DataTable
+        Dim GRNAmountt As DataTable
         Dim PBAmount As Double
-        Dim Amt As DataTable = New DataTable()
+        Dim Amt As DataTable
         Dim POAdvanceBL = New POAdvanceBL
         Dim PV_No As Integer
         ds = POAdvanceBL.GetVoucherAmmountsDetail(PVID)
@@ -2115,8 +2102,6 @@ Partial Public Class PurchaseviewBrowseReport
         Dim urlmessage As New URLMessage()
         Dim SqlCommandtext As String = ""
         Dim GUID As String = ""
-        Dim reptitle As String = ""
-        Dim reportType As String = ""
 
         'requistion
         Dim strProjectno As String = ""
@@ -2148,7 +2133,6 @@ Partial Public Class PurchaseviewBrowseReport
         Dim rptPath As String
         Select Case reportFileName
             Case "Requisition Browse"
-                Dim CRFormula1 As StringBuilder = New StringBuilder()
                 If (urlmessage.GetParam("Projectno", "") IsNot Nothing) Then
                     strProjectno = urlmessage.GetParam("Projectno", "")
                 End If
@@ -2753,19 +2737,18 @@ Partial Public Class PurchaseviewBrowseReport
         Dim exportResp As New ExportExcelResponse
 
         Dim exportExcels As New List(Of ExportExcelFileList)
-        Dim ds As DataSet = New DataSet()
+        Dim ds As DataSet
         Dim PageIndex As Integer = 1
         Dim isSuccess As Boolean = False
         Dim ClientLogoPath As String
 
-        exportExcels = New List(Of ExportExcelFileList)
 
         Dim _ReportExportBL = New ReportExportBL()
         ds = _ReportExportBL.ExportExcelReport(paramsDictionary)
         If (ds.Tables(2) IsNot Nothing AndAlso ds.Tables(2).Rows.Count > 0) Then
             Dim TotalPages As Integer = ds.Tables(0).Rows(0)("Total_Pages").ToString()
             Dim exportExcel As ExportExcelFileList = New ExportExcelFileList()
-            Dim results As ArrayList = New ArrayList()
+            Dim results As ArrayList
             Dim strTicks As String = DateTime.Now.Ticks.ToString()
 
             ClientLogoPath = ""
@@ -2797,7 +2780,6 @@ Partial Public Class PurchaseviewBrowseReport
                     exportExcel = New ExportExcelFileList()
 
                     paramsDictionary("@PageIndex") = PageIndex + 1
-                    ds = New DataSet()
                     ds = _ReportExportBL.ExportExcelReport(paramsDictionary)
                     If ds.Tables(0).Rows(0)("LogoFilePath").ToString().Trim() = "" Then
                         ClientLogoPath = Services.ReportCall(104, "login-logo.PNG", GUID)
@@ -2854,10 +2836,9 @@ Partial Public Class PurchaseviewBrowseReport
             response.ClientMessage = "XML Not Configured !!"
         End If
 
-        Dim clientLogo As String = ""
         Dim Pdffilename As String = ""
 
-        Dim ds As New DataSet()
+        Dim ds As DataSet
 
         Dim xMLReportProperties As XMLReportProperties = XMLReportHeading(XMLFilePath)
         Dim exportpdf As New ReportExportBL()
