@@ -198,7 +198,7 @@ Partial Public Class PurchaseviewBrowseReport
                     SupplierNo = Convert.ToInt32(_urlmessage.GetParam("SupplierNo", ""))
                 End If
                 logger.WriteToFile("Case : Suppliermaster : Load Start")
-                reportpath = Services.ReportCall(104, "vendor_approval.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "vendor_approval.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("vendor_approval.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("vendor_approval.rpt Not Found")
@@ -251,7 +251,7 @@ Partial Public Class PurchaseviewBrowseReport
                     todate = CType(_urlmessage.GetParam("Todate", "").ToString(), DateTime)
                 End If
 
-                reportpath = Services.ReportCall(104, "ReqTracking1.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "ReqTracking1.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("ReqTracking1.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("ReqTracking1.rpt Not Found")
@@ -291,7 +291,7 @@ Partial Public Class PurchaseviewBrowseReport
                 End If
 
 
-                reportpath = Services.ReportCall(104, "Enquiry.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Enquiry.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("Enquiry.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("Enquiry.rpt Not Found")
@@ -324,7 +324,7 @@ Partial Public Class PurchaseviewBrowseReport
 
                 QuotationComparison_ds = QuotationComparisonBL.GetQuotCompForPrint(QuotCompId, _urlmessage.GetParam("GUID", "").ToString())
 
-                reportpath = Services.ReportCall(104, "QuotationComparision.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "QuotationComparision.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("QuotationComparision.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("QuotationComparision.rpt Not Found")
@@ -347,7 +347,7 @@ Partial Public Class PurchaseviewBrowseReport
                     SelectionFormula = _urlmessage.GetParam("SelectionFormula", "").ToString()
                 End If
 
-                reportpath = Services.ReportCall(104, "CompareQuotation.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "CompareQuotation.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("CompareQuotation.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("CompareQuotation.rpt Not Found")
@@ -371,7 +371,7 @@ Partial Public Class PurchaseviewBrowseReport
                 Dim fromdate As Date
                 Dim todate As Date
 
-                reportpath = Services.ReportCall(104, "ratemaster.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "ratemaster.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("ratemaster.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("ratemaster.rpt Not Found")
@@ -478,14 +478,14 @@ Partial Public Class PurchaseviewBrowseReport
                     Case 0
 
                         If (withtaxInt = 0) Then
-                            reportpath = Services.ReportCall(104, "POBrowse.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "POBrowse.rpt", _urlmessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = ("POBrowse.rpt")
                             If (Not System.IO.File.Exists(reportpath)) Then
                                 Throw New System.IO.IOException("POBrowse.rpt Not Found")
 
                             End If
                         Else
-                            reportpath = Services.ReportCall(104, "POBrowse_Tax.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "POBrowse_Tax.rpt", _urlmessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = ("POBrowse_Tax.rpt")
                             If (Not System.IO.File.Exists(reportpath)) Then
                                 Throw New System.IO.IOException("POBrowse_Tax.rpt Not Found")
@@ -508,7 +508,7 @@ Partial Public Class PurchaseviewBrowseReport
                         rptDoc.RecordSelectionFormula = SelectionFormula1
                     Case 1
                         If (FileNameId = 2) Then
-                            reportpath = Services.ReportCall(104, "Purchase_Order_wo_rate.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Purchase_Order_wo_rate.rpt", _urlmessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = ("Purchase_Order_wo_rate.rpt")
                             If (Not System.IO.File.Exists(reportpath)) Then
                                 Throw New System.IO.IOException("Purchase_Order_wo_rate.rpt Not Found")
@@ -524,14 +524,14 @@ Partial Public Class PurchaseviewBrowseReport
                             ShowReport(rptDoc)
                             Exit Sub
                         ElseIf (TCurrencyId = 1) Then
-                            reportpath = Services.ReportCall(104, "PurchaseForeign_Order.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "PurchaseForeign_Order.rpt", _urlmessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = ("PurchaseForeign_Order.rpt")
                             If (Not System.IO.File.Exists(reportpath)) Then
                                 Throw New System.IO.IOException("PurchaseForeign_Order.rpt Not Found")
 
                             End If
                         Else
-                            reportpath = Services.ReportCall(104, "Purchase_Order.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Purchase_Order.rpt", _urlmessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = ("Purchase_Order.rpt")
                             If (Not System.IO.File.Exists(reportpath)) Then
                                 Throw New System.IO.IOException("Purchase_Order.rpt Not Found")
@@ -611,7 +611,7 @@ Partial Public Class PurchaseviewBrowseReport
                 End If
                 Select Case ReportNo
                     Case 1
-                        reportpath = Services.ReportCall(104, "Purchase_Bill_Browse.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Purchase_Bill_Browse.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Purchase_Bill_Browse.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Purchase_Bill_Browse.rpt Not Found")
@@ -632,7 +632,7 @@ Partial Public Class PurchaseviewBrowseReport
                         rptDoc.DataDefinition.FormulaFields("viewType").Text = "'" & _urlmessage.GetParam("viewType", "").ToString() & "'"
                         rptDoc.DataDefinition.FormulaFields("SummId").Text = "'" & _urlmessage.GetParam("SummId", "").ToString() & "'"
                     Case 2
-                        reportpath = Services.ReportCall(104, "Purchase_Bill_Summary.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Purchase_Bill_Summary.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Purchase_Bill_Summary.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Purchase_Bill_Summary.rpt Not Found")
@@ -653,7 +653,7 @@ Partial Public Class PurchaseviewBrowseReport
                         rptDoc.DataDefinition.FormulaFields("viewType").Text = "'" & _urlmessage.GetParam("viewType", "").ToString() & "'"
                         rptDoc.DataDefinition.FormulaFields("SummId").Text = "'" & _urlmessage.GetParam("SummId", "").ToString() & "'"
                     Case 3
-                        reportpath = Services.ReportCall(104, "PurchaseBill1.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "PurchaseBill1.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("PurchaseBill1.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("PurchaseBill1.rpt Not Found")
@@ -668,7 +668,7 @@ Partial Public Class PurchaseviewBrowseReport
                         rptDoc.RecordSelectionFormula = SelectionFormula1
                         rptDoc.DataDefinition.FormulaFields("Projnm").Text = "'" & _urlmessage.GetParam("Project", "").ToString() & "'"
                     Case 4
-                        reportpath = Services.ReportCall(104, "PB_OC_Bill.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "PB_OC_Bill.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("PB_OC_Bill.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("PB_OC_Bill.rpt Not Found")
@@ -698,7 +698,7 @@ Partial Public Class PurchaseviewBrowseReport
                     SelectionFormula = _urlmessage.GetParam("SelectionFormula", "").ToString()
                 End If
                 logger.WriteToFile("Case : PurchaseBillApprove : Load Start")
-                reportpath = Services.ReportCall(104, "Purchasebill.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Purchasebill.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("Purchasebill.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("Purchasebill.rpt Not Found")
@@ -759,7 +759,7 @@ Partial Public Class PurchaseviewBrowseReport
 
                 Select Case ReportNo
                     Case 0
-                        reportpath = Services.ReportCall(104, "Short_Supply.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Short_Supply.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Short_Supply.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Short_Supply.rpt Not Found")
@@ -784,7 +784,7 @@ Partial Public Class PurchaseviewBrowseReport
                         logger.WriteToFile("Case 0: SupplierReport : ShowReport Complete")
                         logger.WriteToFile("Case 0: SupplierReport : End")
                     Case 1
-                        reportpath = Services.ReportCall(104, "Req Wise Short Supply.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Req Wise Short Supply.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Req Wise Short Supply.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Req Wise Short Supply.rpt Not Found")
@@ -809,7 +809,7 @@ Partial Public Class PurchaseviewBrowseReport
                         logger.WriteToFile("Case 1: SupplierReport : ShowReport Complete")
                         logger.WriteToFile("Case 1: SupplierReport : End")
                     Case 2
-                        reportpath = Services.ReportCall(104, "SupplierSummary.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "SupplierSummary.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("SupplierSummary.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("SupplierSummary.rpt Not Found")
@@ -833,7 +833,7 @@ Partial Public Class PurchaseviewBrowseReport
                         logger.WriteToFile("Case 2: SupplierReport : ShowReport Complete")
                         logger.WriteToFile("Case 2: SupplierReport : End")
                     Case 3
-                        reportpath = Services.ReportCall(104, "rptsupplierQualification.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "rptsupplierQualification.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("rptsupplierQualification.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("rptsupplierQualification.rpt Not Found")
@@ -858,7 +858,7 @@ Partial Public Class PurchaseviewBrowseReport
                         logger.WriteToFile("Case 3: SupplierReport : End")
                     Case 4
                         'Requisition_Summary
-                        reportpath = Services.ReportCall(104, "Requisition_Summary.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Requisition_Summary.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Requisition_Summary.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Requisition_Summary.rpt Not Found")
@@ -884,7 +884,7 @@ Partial Public Class PurchaseviewBrowseReport
                         logger.WriteToFile("Case 4: SupplierReport : End")
                     Case 5
                         ' Purchase_Order_Cancelled
-                        reportpath = Services.ReportCall(104, "POCancelled.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "POCancelled.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("POCancelled.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("POCancelled.rpt Not Found")
@@ -908,7 +908,7 @@ Partial Public Class PurchaseviewBrowseReport
                         logger.WriteToFile("Case 5: SupplierReport : ShowReport Complete")
                         logger.WriteToFile("Case 5: SupplierReport : End")
                     Case 6
-                        reportpath = Services.ReportCall(104, "PORateAnalysis.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "PORateAnalysis.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("PORateAnalysis.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("PORateAnalysis.rpt Not Found")
@@ -947,7 +947,7 @@ Partial Public Class PurchaseviewBrowseReport
                         logger.WriteToFile("Case 6: SupplierReport : ShowReport Complete")
                         logger.WriteToFile("Case 6: SupplierReport : End")
                     Case 8
-                        reportpath = Services.ReportCall(104, "POLeadTimeAnalysis.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "POLeadTimeAnalysis.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("POLeadTimeAnalysis.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("POLeadTimeAnalysis.rpt Not Found")
@@ -986,7 +986,7 @@ Partial Public Class PurchaseviewBrowseReport
                         logger.WriteToFile("Case 8: SupplierReport : ShowReport Complete")
                         logger.WriteToFile("Case 8: SupplierReport : End")
                     Case 9
-                        reportpath = Services.ReportCall(104, "SupplierWiseTransaction.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "SupplierWiseTransaction.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("SupplierWiseTransaction.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("SupplierWiseTransaction.rpt Not Found")
@@ -1058,7 +1058,7 @@ Partial Public Class PurchaseviewBrowseReport
                 End If
                 Select Case ReportNo
                     Case 1
-                        reportpath = Services.ReportCall(104, "ItemWiseSuppWisePoPercentage.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "ItemWiseSuppWisePoPercentage.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("ItemWiseSuppWisePoPercentage.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("ItemWiseSuppWisePoPercentage.rpt Not Found")
@@ -1070,7 +1070,7 @@ Partial Public Class PurchaseviewBrowseReport
 
                         rptDoc.DataDefinition.FormulaFields("ToDate").Text = "'" & Format(ToDate, "dd/MM/yyyy") & "'"
                     Case 2
-                        reportpath = Services.ReportCall(104, "Po_Delay.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Po_Delay.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Po_Delay.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Po_Delay.rpt Not Found")
@@ -1082,7 +1082,7 @@ Partial Public Class PurchaseviewBrowseReport
 
                         rptDoc.DataDefinition.FormulaFields("ToDate").Text = "'" & Format(ToDate, "dd/MM/yyyy") & "'"
                     Case 3
-                        reportpath = Services.ReportCall(104, "ConMatRecpt.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "ConMatRecpt.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("ConMatRecpt.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("ConMatRecpt.rpt Not Found")
@@ -1091,7 +1091,7 @@ Partial Public Class PurchaseviewBrowseReport
                         rptDoc.Load(reportpath)
                         lblMessage.Visible = False
                     Case 4
-                        reportpath = Services.ReportCall(104, "Material Receipt Summary.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Material Receipt Summary.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Material Receipt Summary.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Material Receipt Summary.rpt Not Found")
@@ -1114,7 +1114,7 @@ Partial Public Class PurchaseviewBrowseReport
 
             Case "SupplierListReport"
                 logger.WriteToFile("Case : SupplierListReport : Start")
-                reportpath = Services.ReportCall(104, "Supplier_List_Category.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Supplier_List_Category.rpt", _urlmessage.GetParam("GUID", "").ToString())
 
                 lblrepotName.Text = ("Supplier_List_Category.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
@@ -1158,7 +1158,7 @@ Partial Public Class PurchaseviewBrowseReport
                 End If
                 Select Case ReportNo
                     Case 1
-                        reportpath = Services.ReportCall(104, "Suppliers_Payment_Report.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Suppliers_Payment_Report.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Suppliers_Payment_Report.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Suppliers_Payment_Report.rpt Not Found")
@@ -1167,7 +1167,7 @@ Partial Public Class PurchaseviewBrowseReport
                         rptDoc.Load(reportpath)
                         lblMessage.Visible = False
                     Case 2
-                        reportpath = Services.ReportCall(104, "Suppliers_Payment_Report_Det.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Suppliers_Payment_Report_Det.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Suppliers_Payment_Report_Det.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Suppliers_Payment_Report_Det.rpt Not Found")
@@ -1176,7 +1176,7 @@ Partial Public Class PurchaseviewBrowseReport
                         rptDoc.Load(reportpath)
                         lblMessage.Visible = False
                     Case 3
-                        reportpath = Services.ReportCall(104, "Supp_DateTracking_Report.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "Supp_DateTracking_Report.rpt", _urlmessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = ("Supp_DateTracking_Report.rpt")
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException("Supp_DateTracking_Report.rpt Not Found")
@@ -1260,7 +1260,7 @@ Partial Public Class PurchaseviewBrowseReport
                     RpName = "ReqHeader_det.Rpt"
                     lblrepotName.Text = ("ReqHeader_det.rpt")
                 End If
-                reportpath = Services.ReportCall(104, RpName, _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, RpName, _urlmessage.GetParam("GUID", "").ToString())
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException(RpName & " Not Found")
 
@@ -1347,7 +1347,7 @@ Partial Public Class PurchaseviewBrowseReport
                 If PrintTyp = 1 Then
                     RpName = "PurchaseBill Supplierwise.rpt"
                     lblrepotName.Text = ("PurchaseBill Supplierwise.rpt")
-                    reportpath = Services.ReportCall(104, RpName, _urlmessage.GetParam("GUID", "").ToString())
+                    reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, RpName, _urlmessage.GetParam("GUID", "").ToString())
                     If (Not System.IO.File.Exists(reportpath)) Then
                         Throw New System.IO.IOException(RpName & " Not Found")
 
@@ -1372,7 +1372,7 @@ Partial Public Class PurchaseviewBrowseReport
                 ElseIf PrintTyp = 2 Then
                     RpName = "Purchase_Bill_Summary.rpt"
                     lblrepotName.Text = ("Purchase_Bill_Summary.rpt")
-                    reportpath = Services.ReportCall(104, RpName, _urlmessage.GetParam("GUID", "").ToString())
+                    reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, RpName, _urlmessage.GetParam("GUID", "").ToString())
                     If (Not System.IO.File.Exists(reportpath)) Then
                         Throw New System.IO.IOException(RpName & " Not Found")
 
@@ -1391,7 +1391,7 @@ Partial Public Class PurchaseviewBrowseReport
                 Else
                     RpName = "PurchaseBill Materialwise.rpt"
                     lblrepotName.Text = ("PurchaseBill Materialwise.rpt")
-                    reportpath = Services.ReportCall(104, RpName, _urlmessage.GetParam("GUID", "").ToString())
+                    reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, RpName, _urlmessage.GetParam("GUID", "").ToString())
                     If (Not System.IO.File.Exists(reportpath)) Then
                         Throw New System.IO.IOException(RpName & " Not Found")
                     End If
@@ -1525,7 +1525,7 @@ Partial Public Class PurchaseviewBrowseReport
                     If SuppWise Then
                         RpName = "GRNRegister.Rpt"
                         lblrepotName.Text = ("GRNRegister.rpt")
-                        reportpath = Services.ReportCall(104, RpName, _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, RpName, _urlmessage.GetParam("GUID", "").ToString())
 
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException(RpName & " Not Found")
@@ -1535,7 +1535,7 @@ Partial Public Class PurchaseviewBrowseReport
                     Else
                         RpName = "GRNRegisteritemwise.Rpt"
                         lblrepotName.Text = ("GRNRegisteritemwise.rpt")
-                        reportpath = Services.ReportCall(104, RpName, _urlmessage.GetParam("GUID", "").ToString())
+                        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, RpName, _urlmessage.GetParam("GUID", "").ToString())
                         If (Not System.IO.File.Exists(reportpath)) Then
                             Throw New System.IO.IOException(RpName & " Not Found")
                         End If
@@ -1594,7 +1594,7 @@ Partial Public Class PurchaseviewBrowseReport
                 Else
                     RpName = "GRNSlip.Rpt"
                     lblrepotName.Text = ("GRNSlip.rpt")
-                    reportpath = Services.ReportCall(104, RpName, _urlmessage.GetParam("GUID", "").ToString())
+                    reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, RpName, _urlmessage.GetParam("GUID", "").ToString())
                     If (Not System.IO.File.Exists(reportpath)) Then
                         Throw New System.IO.IOException(RpName & " Not Found")
                     End If
@@ -1634,7 +1634,7 @@ Partial Public Class PurchaseviewBrowseReport
                 CRFormulas = CRFormulas.Replace("GES", ">=")
                 CRFormulas = CRFormulas.Replace("LES", "<=")
                 CRFormulas = CRFormulas.Replace("EQ", "=")
-                reportpath = Services.ReportCall(104, "ratemaster.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "ratemaster.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("ratemaster.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("ratemaster.rpt Not Found")
@@ -1680,7 +1680,7 @@ Partial Public Class PurchaseviewBrowseReport
                 CrFormula = CrFormula.Replace("GES", ">=")
                 CrFormula = CrFormula.Replace("LES", "<=")
                 CrFormula = CrFormula.Replace("EQ", "=")
-                reportpath = Services.ReportCall(104, "LBT_Register.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "LBT_Register.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("LBT_Register.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("LBT_Register.rpt Not Found")
@@ -1739,12 +1739,12 @@ Partial Public Class PurchaseviewBrowseReport
 
                             reportName = "POBrowse.rpt"
                             lblrepotName.Text = ("POBrowse.rpt")
-                            reportpath = Services.ReportCall(104, reportName, _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, reportName, _urlmessage.GetParam("GUID", "").ToString())
 
                         Else
                             reportName = "POBrowse_Tax.rpt"
                             lblrepotName.Text = ("POBrowse_Tax.rpt")
-                            reportpath = Services.ReportCall(104, reportName, _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, reportName, _urlmessage.GetParam("GUID", "").ToString())
 
                         End If
                         If (Not System.IO.File.Exists(reportpath)) Then
@@ -1767,7 +1767,7 @@ Partial Public Class PurchaseviewBrowseReport
                         If (withtaxInt = 2) Then
                             reportName = "Purchase_Order_wo_rate.rpt"
                             lblrepotName.Text = ("Purchase_Order_wo_rate.rpt")
-                            reportpath = Services.ReportCall(104, reportName, _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, reportName, _urlmessage.GetParam("GUID", "").ToString())
 
                             If (Not System.IO.File.Exists(reportpath)) Then
                                 Throw New System.IO.IOException(reportName & " Not Found")
@@ -1784,12 +1784,12 @@ Partial Public Class PurchaseviewBrowseReport
                         ElseIf (TCurrencyId = 1) Then
                             reportName = "PurchaseForeign_Order.rpt"
                             lblrepotName.Text = ("PurchaseForeign_Order.rpt")
-                            reportpath = Services.ReportCall(104, reportName, _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, reportName, _urlmessage.GetParam("GUID", "").ToString())
 
                         Else
                             reportName = "Purchase_Order.rpt"
                             lblrepotName.Text = ("Purchase_Order.rpt")
-                            reportpath = Services.ReportCall(104, reportName, _urlmessage.GetParam("GUID", "").ToString())
+                            reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, reportName, _urlmessage.GetParam("GUID", "").ToString())
 
                         End If
                         If (Not System.IO.File.Exists(reportpath)) Then
@@ -1827,7 +1827,7 @@ Partial Public Class PurchaseviewBrowseReport
                 If _urlmessage.GetParam("SelectionFormula", "") IsNot Nothing Then
                     SelectionFormula = _urlmessage.GetParam("SelectionFormula", "").ToString()
                 End If
-                reportpath = Services.ReportCall(104, "OC_Bill.rpt", _urlmessage.GetParam("GUID", "").ToString())
+                reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "OC_Bill.rpt", _urlmessage.GetParam("GUID", "").ToString())
                 lblrepotName.Text = ("OC_Bill.rpt")
                 If (Not System.IO.File.Exists(reportpath)) Then
                     Throw New System.IO.IOException("OC_Bill.rpt Not Found")
@@ -1872,7 +1872,7 @@ Partial Public Class PurchaseviewBrowseReport
 
         AdvanceBrowseReportViewer = New CrystalDecisions.CrystalReports.Engine.ReportDocument
 
-        reportpath = Services.ReportCall(104, "AdvanceBrowse.rpt", _urlmessage.GetParam("GUID", "").ToString())
+        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "AdvanceBrowse.rpt", _urlmessage.GetParam("GUID", "").ToString())
         lblrepotName.Text = ("AdvanceBrowse.rpt")
         AdvanceBrowseReportViewer.Load(reportpath)
         lblMessage.Visible = False
@@ -1922,7 +1922,7 @@ Partial Public Class PurchaseviewBrowseReport
                 ") and {Purchase_Voucher.PV_Date}  <= date(" & _
                 todate1.Year & "," & todate1.Month & "," & todate1.Day & ")"
 
-        reportpath = Services.ReportCall(104, "AdvanceBrowse.rpt", _urlmessage.GetParam("GUID", "").ToString())
+        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "AdvanceBrowse.rpt", _urlmessage.GetParam("GUID", "").ToString())
         lblrepotName.Text = ("AdvanceBrowse.rpt")
 
         AdvanceBrowseReportViewer.Load(reportpath)
@@ -2001,7 +2001,7 @@ Partial Public Class PurchaseviewBrowseReport
         End If
 
         amounts = GetVoucherAmmountsDetail(PVID)
-        reportpath = Services.ReportCall(104, "AdvanceNote.rpt", _urlmessage.GetParam("GUID", "").ToString())
+        reportpath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "AdvanceNote.rpt", _urlmessage.GetParam("GUID", "").ToString())
 
         lblrepotName.Text = ("AdvanceNote.rpt")
         VoucherReportViewer.Load(reportpath)
@@ -2706,12 +2706,12 @@ Partial Public Class PurchaseviewBrowseReport
             Dim responsePDF As New ExportExcelResponse()
             Try
 
-                rptPath = Services.ReportCall(104, repurl, GUID)
+                rptPath = Services.ReportCall(Constants.MODULE_LIST.Purchase, repurl, GUID)
                 If (Not System.IO.File.Exists(rptPath)) Then
                     Throw New System.IO.IOException(repurl + " Not Found")
 
                 End If
-                Dim ClientLogoPath As String = Services.ReportCall(104, "login-logo.PNG", urlmessage.GetParam("GUID", "").ToString())
+                Dim ClientLogoPath As String = Services.ReportCall(Constants.MODULE_LIST.Purchase, "login-logo.PNG", urlmessage.GetParam("GUID", "").ToString())
                 If (Not System.IO.File.Exists(ClientLogoPath)) Then
                     ClientLogoPath = "http://www.vendor.example/images/vendor-logo.jpg"
 
@@ -2755,10 +2755,10 @@ Partial Public Class PurchaseviewBrowseReport
 
 
             If ds.Tables(0).Rows(0)("LogoFilePath").ToString().Trim() = "" Then
-                ClientLogoPath = Services.ReportCall(104, "login-logo.PNG", GUID)
+                ClientLogoPath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "login-logo.PNG", GUID)
             Else
                 If Not IO.File.Exists(ds.Tables(0).Rows(0)("LogoFilePath").ToString().Trim()) Then
-                    ClientLogoPath = Services.ReportCall(104, "login-logo.PNG", GUID)
+                    ClientLogoPath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "login-logo.PNG", GUID)
                 Else
                     ClientLogoPath = ds.Tables(0).Rows(0)("LogoFilePath").ToString().Trim()
                 End If
@@ -2766,10 +2766,10 @@ Partial Public Class PurchaseviewBrowseReport
 
             If (TotalPages = 1) Then
 
-                results = CustomSpreadsheetService.CreateExcelDocument(ds, ds.Tables(0).Rows(0)("ReportFileName").ToString() + strTicks & "_" & PageIndex.ToString("D5"), ClientLogoPath, 104)
+                results = CustomSpreadsheetService.CreateExcelDocument(ds, ds.Tables(0).Rows(0)("ReportFileName").ToString() + strTicks & "_" & PageIndex.ToString("D5"), ClientLogoPath, Constants.MODULE_LIST.Purchase)
                 If (results(0) = True) Then
                     isSuccess = True
-                    exportExcel.FileName = "\Highrise_Report\" & 104 & "\ExcelTemp\" & results(1)
+                    exportExcel.FileName = "\Highrise_Report\" & Constants.MODULE_LIST.Purchase & "\ExcelTemp\" & results(1)
 
                     exportExcels.Add(exportExcel)
                 Else
@@ -2782,22 +2782,22 @@ Partial Public Class PurchaseviewBrowseReport
                     paramsDictionary("@PageIndex") = PageIndex + 1
                     ds = _ReportExportBL.ExportExcelReport(paramsDictionary)
                     If ds.Tables(0).Rows(0)("LogoFilePath").ToString().Trim() = "" Then
-                        ClientLogoPath = Services.ReportCall(104, "login-logo.PNG", GUID)
+                        ClientLogoPath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "login-logo.PNG", GUID)
                     Else
                         If Not IO.File.Exists(ds.Tables(0).Rows(0)("LogoFilePath").ToString().Trim()) Then
-                            ClientLogoPath = Services.ReportCall(104, "login-logo.PNG", GUID)
+                            ClientLogoPath = Services.ReportCall(Constants.MODULE_LIST.Purchase, "login-logo.PNG", GUID)
 
                         Else
                             ClientLogoPath = ds.Tables(0).Rows(0)("LogoFilePath").ToString().Trim()
                         End If
                     End If
-                    results = CustomSpreadsheetService.CreateExcelDocument(ds, ds.Tables(0).Rows(0)("ReportFileName").ToString() + strTicks & "_" & (PageIndex + 1).ToString("D5"), ClientLogoPath, 104)
+                    results = CustomSpreadsheetService.CreateExcelDocument(ds, ds.Tables(0).Rows(0)("ReportFileName").ToString() + strTicks & "_" & (PageIndex + 1).ToString("D5"), ClientLogoPath, Constants.MODULE_LIST.Purchase)
 
                     If (ds.Tables(2) IsNot Nothing) Then
                         If (ds.Tables(2).Rows.Count > 0) Then
                             If (results(0) = True) Then
                                 isSuccess = True
-                                exportExcel.FileName = "\Highrise_Report\" & 104 & "\ExcelTemp\" & results(1)
+                                exportExcel.FileName = "\Highrise_Report\" & Constants.MODULE_LIST.Purchase & "\ExcelTemp\" & results(1)
 
                                 exportExcels.Add(exportExcel)
 
@@ -2873,14 +2873,14 @@ Partial Public Class PurchaseviewBrowseReport
 
                 'Write a pdf file and send respons
                 Pdffilename = xMLReportProperties.ReportTitle & "_" & System.Web.HttpContext.Current.Session("BrowserFingerPrintKey") & "_" & DateTime.Now.Ticks.ToString() & "_" & PageIndex & ".pdf"
-                Dim filepath As String = Web.Hosting.HostingEnvironment.ApplicationPhysicalPath & "Highrise_Report\" & 104 & "\PdfTemp\" & Pdffilename
+                Dim filepath As String = Web.Hosting.HostingEnvironment.ApplicationPhysicalPath & "Highrise_Report\" & Constants.MODULE_LIST.Purchase & "\PdfTemp\" & Pdffilename
 
                 fil = New FileStream(filepath, FileMode.Create)
                 fil.Write(pdfdoc.DocumentBytes, 0, pdfdoc.DocumentBytes.Length)
                 fil.Close()
 
                 response.IsSuccess = True
-                response.PDFFileName = "\Highrise_Report\" & 104 & "\PdfTemp\" & Pdffilename
+                response.PDFFileName = "\Highrise_Report\" & Constants.MODULE_LIST.Purchase & "\PdfTemp\" & Pdffilename
                 response.TottalFileCount = Convert.ToInt32(ds.Tables(0).Rows(0)("Total_Pages").ToString())
                 response.TotalRecordCount = Convert.ToInt32(ds.Tables(0).Rows(0)("TotalRows").ToString())
                 response.CurrentFileIndex = PageIndex
